@@ -41,7 +41,7 @@ Module Main
             Environment.Exit(3)
         End If
 
-        projectFile = IO.Path.Combine(projectFolder, projectFile)
+        projectFile = IO.Path.GetFullPath(IO.Path.Combine(projectFolder, projectFile))
 
         ' Only a .csproj extension, in any case, selects C#. Every other extension is treated as a
         ' VB project.
@@ -58,6 +58,7 @@ Module Main
             Console.WriteLine(ex.Message)
             Environment.Exit(2)
         End Try
+        pFile.Close()
 
         Dim projectName As String = IO.Path.GetFileNameWithoutExtension(projectFile)
         Dim assyInfo As String = Nothing
@@ -69,10 +70,9 @@ Module Main
                 assyInfo = IO.Path.Combine(projectFolder, "My Project\AssemblyInfo.vb")
             End If
         Else
-            ' For a relative folder, AssemblyInfo is looked up under the parent of the resolved
-            ' folder. With a trailing separator, GetDirectoryName returns the folder itself
-            ' instead.
-            Dim topFolder As String = IO.Path.GetDirectoryName(IO.Path.GetFullPath(projectFolder.Trim))
+            ' For a relative folder, AssemblyInfo is looked up under the current directory, which
+            ' is the project folder by now.
+            Dim topFolder As String = My.Computer.FileSystem.CurrentDirectory
             If projectType = ProjectTypes.CSProject Then
                 assyInfo = IO.Path.Combine(topFolder, "My Project\AssemblyInfo.cs")
             Else
@@ -213,7 +213,7 @@ Module Main
             If assyLine.Trim.ToLower.StartsWith(versionTag) Then
                 ' Skipping the tag length plus one also skips the opening quote. If several lines
                 ' match the tag, the last one wins.
-                Dim verString As String = assyLine.Substring(versionTag.Length + 1)
+                Dim verString As String = assyLine.Trim.Substring(versionTag.Length + 1)
 
                 ' Closing parenthesis, bracket or angle, and quotes are removed, and a wildcard
                 ' becomes 0 so that Version can parse it, e.g. "1.2.*" becomes "1.2.0".
@@ -236,7 +236,7 @@ Module Main
                 repVer = New Version(major, minor, build, revision)
 
             ElseIf assyLine.Trim.ToLower.StartsWith(dateTag) Then
-                Dim dateString As String = assyLine.Substring(dateTag.Length + 1)
+                Dim dateString As String = assyLine.Trim.Substring(dateTag.Length + 1)
                 dateString = dateString.Replace(")", String.Empty).Replace(tagEnd, String.Empty).Replace("""", String.Empty)
                 ' The date is written as yyyy-MM-dd by SetVersion. If no date line exists,
                 ' lastUpdateDate keeps the value it was passed in with.

@@ -18,13 +18,14 @@ Class UpdateMethods
     ''' within the wait, -1 is returned.
     ''' </summary>
     Public Shared Function FromSubversion(ByVal current As Integer, ByVal urlOfFileInSVN As String) As Integer
-        Dim uri As New SharpSvn.SvnUriTarget(urlOfFileInSVN)
         Dim log As New SharpSvn.SvnFileVersionsArgs()
         Dim ret As Integer = current
 
         If String.IsNullOrEmpty(urlOfFileInSVN) Then
             Return ret
         End If
+
+        Dim uri As New SharpSvn.SvnUriTarget(urlOfFileInSVN)
 
         Dim start As Date = Date.Now
 

@@ -2,12 +2,12 @@
 ' It holds only the members that UpdateMethods.FromSubversion calls and hands the work on to the
 ' svn command-line client (Debian's package subversion).
 
-''' <summary>A repository URL to act on. An empty URL is kept as it is.</summary>
+''' <summary>A repository URL to act on. It must be an absolute URI, so an empty or null URL throws.</summary>
 Public Class SvnUriTarget
     Public ReadOnly Property Url As String
 
     Public Sub New(ByVal url As String)
-        Me.Url = url
+        Me.Url = New Uri(url).AbsoluteUri
     End Sub
 End Class
 

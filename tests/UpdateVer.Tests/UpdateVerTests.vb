@@ -21,7 +21,12 @@ Public Class UpdateVerTests
     End Sub
 
     Private Shared Function Exec(fileName As String, ParamArray args As String()) As (Code As Integer, Output As String)
-        Dim start As New ProcessStartInfo(fileName, args) With {.RedirectStandardOutput = True, .RedirectStandardError = True}
+        Return Exec(New ProcessStartInfo(fileName, args))
+    End Function
+
+    Private Shared Function Exec(start As ProcessStartInfo) As (Code As Integer, Output As String)
+        start.RedirectStandardOutput = True
+        start.RedirectStandardError = True
         start.Environment("MONO_IOMAP") = "all"
         Using p = Process.Start(start)
             Dim errors = p.StandardError.ReadToEndAsync()
@@ -90,6 +95,12 @@ Public Class UpdateVerTests
         Assert.Equal(0, result.Code)
         Assert.Contains("Schema name not found in VersionSchemas.xml", result.Output)
         Assert.Equal({New Version("1.2.4.4"), New Version("5.6.8.8")}, Versions(info))
+
+        ' A folder relative to the current directory, with a trailing separator.
+        result = Exec(New ProcessStartInfo("mono", {Exe, "-p=App.vbproj", "-f=" & Path.GetFileName(_Folder) & "/", "-s=Default"}) With {.WorkingDirectory = Path.GetDirectoryName(_Folder)})
+
+        Assert.Equal(0, result.Code)
+        Assert.Equal({New Version("1.2.5.4"), New Version("5.6.9.8")}, Versions(info))
     End Sub
 
     <Fact>
@@ -195,7 +206,7 @@ Public Class UpdateVerTests
         Next
         Dim info = MakeProject("App.vbproj", Schema("Svn",
             Section("assembly", Part("revision", "fromsubversion", $"file://{repo}/a.txt")),
-            Section("file", Part("revision", "fromsubversion", $"file://{repo}/b.txt"))))
+            Section("file", Part("major", "fromsubversion"), Part("revision", "fromsubversion", $"file://{repo}/b.txt"))))
 
         Assert.Equal(0, Update("App.vbproj", "Svn").Code)
         Assert.Equal({New Version("1.2.3.2"), New Version("5.6.7.4")}, Versions(info))
