@@ -188,10 +188,7 @@ Class ProjectData
         End If
         ' Base for "dayvalue" and "secondvalue", and for their "from" forms when no parameter
         ' is given.
-        Dim defaultDateValue As Date = New Date( _
-                                                1900, _
-                                                1, _
-                                               1)
+        Dim defaultDateValue As Date = New Date(1900, 1, 1)
         Dim parameter As String = CStr(paramValues(2))
         ' An empty parameter attribute counts the same as no parameter.
         Dim hasParameter As Boolean = Not String.IsNullOrEmpty(parameter)
@@ -217,7 +214,7 @@ Class ProjectData
 
             Case "incrementeachday"
                 If hasLastDate Then
-                    ret = UpdateMethods.IncrementEachDay(current, CDate(lastDateValue))
+                    ret = UpdateMethods.IncrementEachDay(current, lastDateValue)
                 Else
                     ret = UpdateMethods.Fixed(current)
                 End If
@@ -234,7 +231,7 @@ Class ProjectData
             Case "dayvaluefrom"
                 ' Date.Parse uses the current culture and throws FormatException when the
                 ' parameter is not a date.
-                ret = UpdateMethods.DayValueFrom(If(hasParameter, CDate(Date.Parse(CStr(paramValues(2)))), defaultDateValue))
+                ret = UpdateMethods.DayValueFrom(If(hasParameter, Date.Parse(parameter), defaultDateValue))
                 Exit Select
 
             Case "secondvalue"
@@ -242,13 +239,13 @@ Class ProjectData
                 Exit Select
 
             Case "secondvaluefrom"
-                ret = UpdateMethods.SecondValueFrom(If(hasParameter, CDate(Date.Parse(CStr(paramValues(2)))), defaultDateValue))
+                ret = UpdateMethods.SecondValueFrom(If(hasParameter, Date.Parse(parameter), defaultDateValue))
                 Exit Select
 
             Case "fixed"
                 ' The parameter must be an integer, or Integer.Parse throws. With no parameter
                 ' the part is set to 0.
-                ret = UpdateMethods.Fixed(If(hasParameter, Integer.Parse(CStr(paramValues(2))), 0))
+                ret = UpdateMethods.Fixed(If(hasParameter, Integer.Parse(parameter), 0))
                 Exit Select
 
             Case "year"
@@ -266,7 +263,7 @@ Class ProjectData
             Case "fromsubversion"
                 ' The parameter is the repository URL of a file. With none, FromSubversion
                 ' returns the current number.
-                Dim paramVal As String = If(hasParameter, CStr(paramValues(2)), Nothing)
+                Dim paramVal As String = If(hasParameter, parameter, Nothing)
                 ret = UpdateMethods.FromSubversion(current, paramVal)
                 Exit Select
 

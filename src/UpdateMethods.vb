@@ -96,7 +96,7 @@ Class UpdateMethods
     ''' </summary>
     Public Shared Function Random() As Integer
         Dim rnd As New Random()
-        Return CInt(rnd.Next)
+        Return rnd.Next
     End Function
 
     Public Shared Function DayValueFrom(ByVal fromDate As Date) As Integer
