@@ -111,12 +111,11 @@ Module Main
         Dim contents As New Text.StringBuilder
         Dim fStrm As New IO.FileStream(assyInfo, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.None)
         Dim assyreader As New IO.StreamReader(fStrm)
-        Dim lasted As Boolean = False
+        Dim hasDateLine As Boolean = False
         Dim versionTag As String = Nothing
         Dim versionString As String = Nothing
         Dim dateTag As String = Nothing
         Dim dateString As String = Nothing
-        Dim tagEnd As String = Nothing
 
         If projectType = ProjectTypes.VBProject Then
             If fileVersion Then
@@ -128,7 +127,6 @@ Module Main
             End If
             dateTag = "' versionupdate("
             dateString = "' VersionUpdate(""{0}"")>"
-            tagEnd = ">"
         Else
             If fileVersion Then
                 versionTag = "[assembly: assemblyfileversion("
@@ -139,7 +137,6 @@ Module Main
             End If
             dateTag = "// versionupdate("
             dateString = "// VersionUpdate(""{0}"")]"
-            tagEnd = "]"
         End If
 
         Do Until assyreader.EndOfStream
@@ -153,7 +150,7 @@ Module Main
                     contents.AppendLine(String.Format(versionString, p.AssemblyVersionModified.ToString(4)))
                 End If
             ElseIf assyLine.Trim.ToLower.StartsWith(dateTag) Then
-                lasted = True
+                hasDateLine = True
                 contents.AppendLine(String.Format(dateString, Date.Now.ToString("yyyy-MM-dd")))
             Else
                 contents.AppendLine(assyLine)
@@ -162,7 +159,7 @@ Module Main
 
         ' A date line is added at the end when the file has none, so the next GetVersion finds a
         ' last update date.
-        If lasted = False Then
+        If hasDateLine = False Then
             contents.AppendLine(String.Format(dateString, Date.Now.ToString("yyyy-MM-dd")))
         End If
 

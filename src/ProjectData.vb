@@ -46,14 +46,14 @@ Class ProjectData
                    ByVal name As String, _
                    ByVal projectfileName As String, _
                    ByVal path As String, _
-                   ByVal assemplyInfoPath As String, _
+                   ByVal assemblyInfoPath As String, _
                    ByVal currentAssemblyVersion As Version, _
                    ByVal currentFileVersion As Version)
 
         _Name = name
         _Path = path
         _ProjectFileName = projectfileName
-        _AssemblyInfoPath = assemplyInfoPath
+        _AssemblyInfoPath = assemblyInfoPath
         _AssemblyVersionCurrent = currentAssemblyVersion
         _FileVersionCurrent = currentFileVersion
 
